@@ -1045,7 +1045,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     ''' </summary>
     Private Function GetDuration(inputFile As String) As Double
         Dim duration As Double = 0
-        Using probeProcess As New Diagnostics.Process()
+        Using probeProcess As New Process()
             probeProcess.StartInfo.FileName = "ffprobe.exe"
             probeProcess.StartInfo.Arguments = $"-v error -show_entries format=duration -of default=noprint_wrappers=1:nokey=1 ""{inputFile}"""
             probeProcess.StartInfo.RedirectStandardOutput = True
@@ -1067,7 +1067,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     Private Function GetFrameRate(inputFile As String) As Double
         Dim rate As Double = 0
-        Using probeProcess As New Diagnostics.Process()
+        Using probeProcess As New Process()
             probeProcess.StartInfo.FileName = "ffprobe.exe"
             probeProcess.StartInfo.Arguments = $"-v error -select_streams v:0 -show_entries stream=r_frame_rate -of default=noprint_wrappers=1:nokey=1 ""{inputFile}"""
             probeProcess.StartInfo.RedirectStandardOutput = True
@@ -1167,7 +1167,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Dim dimWidth As Integer = 0
         Dim dimHeight As Integer = 0
         ' Start a new process to run ffprobe
-        Using probeProcess As New Diagnostics.Process()
+        Using probeProcess As New Process()
             probeProcess.StartInfo.FileName = "ffprobe.exe"
             probeProcess.StartInfo.Arguments = $"-v error -select_streams v:0 -show_entries stream=width,height -of default=noprint_wrappers=1:nokey=1 ""{inputFile}"""
             probeProcess.StartInfo.RedirectStandardOutput = True
