@@ -490,23 +490,24 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     ''' </summary>
     Public Sub EnableAll()
 
-        Dim i As Integer
-        Dim txtInput As String = "TextBoxInput" & i.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & i.ToString()
-        Dim cmbType As String = "ComboBoxType" & i.ToString()
-        Dim txtWidth As String = "TextBoxWidth" & i.ToString()
-        Dim txtHeight As String = "TextBoxHeight" & i.ToString()
-        Dim chkCrop As String = "CheckBoxCrop" & i.ToString()
-        Dim txtAlias As String = "TextBoxAlias" & i.ToString()
-        Dim chkOk As String = "CheckBoxOk" & i.ToString()
+        For i As Integer = 0 To UBound(FileAddress, 1) Step 1
+            Dim txtInput As String = "TextBoxInput" & i.ToString()
+            Dim txtOutput As String = "TextBoxOutput" & i.ToString()
+            Dim cmbType As String = "ComboBoxType" & i.ToString()
+            Dim txtWidth As String = "TextBoxWidth" & i.ToString()
+            Dim txtHeight As String = "TextBoxHeight" & i.ToString()
+            Dim chkCrop As String = "CheckBoxCrop" & i.ToString()
+            Dim txtAlias As String = "TextBoxAlias" & i.ToString()
+            Dim chkOk As String = "CheckBoxOk" & i.ToString()
 
-        TextBoxDictionary(txtInput).IsEnabled = True
-        TextBoxDictionary(txtOutput).IsEnabled = True
-        ComboBoxDictionary(cmbType).IsEnabled = True
-        TextBoxDictionary(txtWidth).IsEnabled = True
-        TextBoxDictionary(txtHeight).IsEnabled = True
-        CheckBoxDictionary(chkCrop).IsEnabled = True
-        TextBoxDictionary(txtAlias).IsEnabled = True
+            TextBoxDictionary(txtInput).IsEnabled = True
+            TextBoxDictionary(txtOutput).IsEnabled = True
+            ComboBoxDictionary(cmbType).IsEnabled = True
+            TextBoxDictionary(txtWidth).IsEnabled = True
+            TextBoxDictionary(txtHeight).IsEnabled = True
+            CheckBoxDictionary(chkCrop).IsEnabled = True
+            TextBoxDictionary(txtAlias).IsEnabled = True
+        Next
 
         BtAddFile.IsEnabled = True
         BtConvertOnly.IsEnabled = True
