@@ -90,7 +90,7 @@ Public Class MainWindow
     Const METHOD_BUFFERED As UInteger = 0
     Const FILE_ANY_ACCESS As UInteger = &H0
     Const IOCTL_DISK_GET_DRIVE_GEOMETRY As UInteger = &H70000
-    Const FSCTL_DISMOUNT_VOLUME As UInteger = &H70020
+    Const FSCTL_DISMOUNT_VOLUME As UInteger = &H90020
 
 #End Region
 
@@ -261,12 +261,15 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         Try
             ' Set the file pointer to the start byte
-            Dim low As Integer = CInt(startByte And &HFFFFFFFFL)
-            ' SetFilePointer takes the offset as two 32-bit halves. The shown callers pass 0, so
-            ' high is 0 and the high pointer argument is null.
+            Dim low As Integer = BitConverter.ToInt32(BitConverter.GetBytes(startByte), 0)
+            ' SetFilePointer takes the offset as two 32-bit halves, the high one through a pointer
+            ' to a 4-byte cell, as in WriteRawDataToDisk.
             Dim high As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
-            Dim highPtr As New IntPtr(high)
-            If SetFilePointer(hDrive, low, highPtr, FILE_BEGIN) = -1 Then
+            Dim highPtr As IntPtr = Marshal.AllocHGlobal(4)
+            Marshal.WriteInt32(highPtr, high)
+            Dim moveResult As Integer = SetFilePointer(hDrive, low, highPtr, FILE_BEGIN)
+            Marshal.FreeHGlobal(highPtr)
+            If moveResult = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 Return Nothing
             End If
@@ -384,11 +387,15 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         Try
             ' Set the file pointer to the start byte
-            Dim low As Integer = CInt(startByte And &HFFFFFFFFL)
+            ' Same split as WriteRawDataToDisk: low reinterpreted as signed, high through a cell.
+            Dim low As Integer = BitConverter.ToInt32(BitConverter.GetBytes(startByte), 0)
             Dim high As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
-            Dim highPtr As New IntPtr(high)
+            Dim highPtr As IntPtr = Marshal.AllocHGlobal(4)
+            Marshal.WriteInt32(highPtr, high)
+            Dim moveResult As Integer = SetFilePointer(hDrive, low, highPtr, FILE_BEGIN)
+            Marshal.FreeHGlobal(highPtr)
 
-            If SetFilePointer(hDrive, low, highPtr, FILE_BEGIN) = -1 Then
+            If moveResult = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to set write position.", vbOKOnly, "Error")
                 Return False
@@ -466,7 +473,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     ''' </summary>
     Private Sub DiskPartClean(physicalDriveNumber As Integer)
         ' Create the diskpart script
-        Dim diskpartScript As String = $"select disk {physicalDriveNumber} clean exit"
+        Dim diskpartScript As String = $"select disk {physicalDriveNumber}{vbCrLf}clean{vbCrLf}exit"
 
         ' Write the script to a temporary file
         Dim tempFilePath = Path.GetTempFileName()
@@ -486,7 +493,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     End Sub
 
     ''' <summary>
-    ''' Re-enables controls that a batch disabled, after a write fails.
+    ''' Re-enables controls that a batch disabled, after a conversion or write fails.
     ''' </summary>
     Public Sub EnableAll()
 
@@ -1120,10 +1127,11 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             Throw New Win32Exception(Marshal.GetLastWin32Error)
         End If
 
+        Dim outBuffer As IntPtr = IntPtr.Zero
         Try
             ' Call DeviceIoControl to retrieve disk length information
             Dim outSize As Integer = Marshal.SizeOf(GetType(GET_LENGTH_INFORMATION))
-            Dim outBuffer As IntPtr = Marshal.AllocHGlobal(outSize)
+            outBuffer = Marshal.AllocHGlobal(outSize)
             Dim bytesReturned As UInt32 = 0
 
             ' 0x7405C = CTL_CODE(disk base 7, function 0x17, buffered, read access) = 7<<16 |
@@ -1146,6 +1154,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Finally
             ' Close the drive handle
             CloseHandle(hDrive)
+            Marshal.FreeHGlobal(outBuffer)
         End Try
     End Function
 
@@ -1210,17 +1219,21 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         ' Calculate the number of pixels
         Dim pixelCount = BmpWidth * BmpHeight
+        ' Each BMP row is padded to a multiple of 4 bytes, so an odd width ends every row with 2
+        ' bytes that are not pixels.
+        Dim rowStride As Integer = (BmpWidth * 2 + 3) \ 4 * 4
 
         ' Initialize a StringBuilder to build the hex string
         Dim hexStringBuilder As New System.Text.StringBuilder(pixelCount * 8) ' Approximate size to avoid frequent resizing
 
         ' Add the pixel data to the StringBuilder in hex format
         Dim counter As Integer = 0 ' Initialize a counter for the number of values added before the line break
-        ' Pixels are read as one run of little-endian 2-byte values in file order, starting at the
-        ' data offset. The loop stops early if the file holds fewer than width x height pixels.
+        ' Pixels are read as little-endian 2-byte values in file order, row by row from the data
+        ' offset, skipping each row's padding. The loop stops early if the file holds fewer than
+        ' width x height pixels.
         For i As Integer = 0 To pixelCount - 1
             ' Calculate the offset for the current pixel
-            Dim offset = pixelDataOffset + i * 2
+            Dim offset = pixelDataOffset + (i \ BmpWidth) * rowStride + (i Mod BmpWidth) * 2
 
             ' Ensure there are at least two bytes left to read
             If offset + 1 >= bmpBytes.Length Then
@@ -1322,15 +1335,19 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             sectorbytes(3) = diskTable(i + 3)
             startsector = BitConverter.ToInt32(sectorbytes, 0)
 
-            ' Precondition: entry 0 is non-zero, meaning the card already holds at least one file
-            ' written by "Write to card". The previous entry is read at i - 4.
+            ' The previous entry is read at i - 4. A zero entry 0 means an empty table, so the
+            ' first file starts at sector 8, right after the table.
             If startsector = 0 Then
                 filenumber = filenumber - 1
 
-                sectorbytes(0) = diskTable(i - 4)
-                sectorbytes(1) = diskTable(i - 3)
-                sectorbytes(2) = diskTable(i - 2)
-                sectorbytes(3) = diskTable(i - 1)
+                If i = 0 Then
+                    sectorbytes = BitConverter.GetBytes(4096 \ BytesPerSector)
+                Else
+                    sectorbytes(0) = diskTable(i - 4)
+                    sectorbytes(1) = diskTable(i - 3)
+                    sectorbytes(2) = diskTable(i - 2)
+                    sectorbytes(3) = diskTable(i - 1)
+                End If
 
                 startsector = BitConverter.ToInt32(sectorbytes, 0)
                 writeposition = CLng(startsector) * BytesPerSector
@@ -1492,7 +1509,12 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
                     ' Button 2 leaves the row disabled and puts the conversion on the first 10% of
                     ' the progress bar.
-                    Await ConvertFfmpeg(i, 2)
+                    ' A failed conversion was already reported; the batch stops before the
+                    ' missing output is read.
+                    If Not Await ConvertFfmpeg(i, 2) Then
+                        EnableAll()
+                        Exit Sub
+                    End If
 
                     ' The whole output file is copied from byte 0, so a BMP goes onto the card
                     ' with its header.
@@ -1759,6 +1781,9 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 ElseIf TextBoxDictionary(txtHeight).Text = "" Then
                     MsgBox("Select height Or delete row!", vbOKOnly, "Error")
                     Exit Sub
+                ElseIf ComboBoxDictionary(cmbType).SelectedIndex <> 0 Then
+                    ' Only picture rows are exported; other rows are skipped.
+                    Continue For
                 Else
 
                     TextBoxDictionary(txtInput).IsEnabled = False
@@ -1776,12 +1801,15 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                     ComboBox1.IsEnabled = False
                     BtToHex.IsEnabled = False
 
-                    ' Only picture rows build a command here.
                     If ComboBoxDictionary(cmbType).SelectedIndex = 0 Then 'Picture
                         BuildPictureCli(i)
                     End If
 
-                    Await ConvertFfmpeg(i, 1)
+                    ' Button 1 re-enables the row; a failed conversion stops the export before
+                    ' the second pass reads its missing BMP.
+                    If Not Await ConvertFfmpeg(i, 1) Then
+                        Exit Sub
+                    End If
                 End If
 
             End If
@@ -1822,6 +1850,8 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 ElseIf TextBoxDictionary(txtAlias).Text = "" Then
                     MsgBox("Select alias Or delete row!", vbOKOnly, "Error")
                     Exit Sub
+                ElseIf ComboBoxDictionary(cmbType).SelectedIndex <> 0 Then
+                    Continue For
                 Else
                     TextBoxDictionary(txtInput).IsEnabled = False
                     TextBoxDictionary(txtOutput).IsEnabled = False
@@ -1865,10 +1895,11 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             End If
         Next
 
-        ' Opens TEMP under the current directory once at least one text file was written.
+        ' Opens TEMP beside the executable, where BuildPictureCli put the files, once at least one
+        ' text file was written.
         If globalcounter > 0 Then
             Dim currentDirectory As String = System.IO.Directory.GetCurrentDirectory()
-            Dim folderPath As String = currentDirectory & "\TEMP"
+            Dim folderPath As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "TEMP")
             Process.Start("explorer.exe", folderPath)
         End If
 
@@ -2028,7 +2059,12 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                         BuildVideoCli(i)
                     End If
 
-                    Await ConvertFfmpeg(i, 2)
+                    ' A failed conversion was already reported; the batch stops before the
+                    ' missing output is read.
+                    If Not Await ConvertFfmpeg(i, 2) Then
+                        EnableAll()
+                        Exit Sub
+                    End If
 
                     Using outStream As FileStream = New FileStream(FileDirectoryOut(i), FileMode.Open, FileAccess.Read)
                         Dim fileSize As Long = outStream.Length
@@ -2303,13 +2339,13 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     End Sub
 
-    Private Async Function ConvertFfmpeg(DataRows As Integer, Button As Byte) As Task
+    Private Async Function ConvertFfmpeg(DataRows As Integer, Button As Byte) As Task(Of Boolean)
 
-        ' Only one ffmpeg run at a time. A call made while one is busy returns at once without
-        ' converting, which is why the batch loops first wait on _isConverting.
+        ' Only one ffmpeg run at a time. A call made while one is busy returns False at once
+        ' without converting, which is why the batch loops first wait on _isConverting.
         If _isConverting Then
             MessageBox.Show("Conversion is already in progress.")
-            Return
+            Return False
         End If
 
         _isConverting = True
@@ -2352,6 +2388,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         ProgressBar1.Value = 0
 
+        Dim isSuccess As Boolean = False
         Using ffmpegProcess As New Process()
             ' Configure process start info
             ffmpegProcess.StartInfo.FileName = ffmpegpath
@@ -2394,9 +2431,8 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             End If
 
             ' Check the output file or exit code to determine success
-            Dim isSuccess As Boolean = False
             ' Success means exit code 0 or a non-empty output file; the earlier delete keeps a
-            ' stale file from counting. A failure is only reported, and the caller carries on.
+            ' stale file from counting. A failure is reported and returned to the caller.
             If ffmpegProcess.ExitCode = 0 OrElse (File.Exists(outputFilePath) AndAlso New FileInfo(outputFilePath).Length > 0) Then
                 isSuccess = True
             End If
@@ -2433,6 +2469,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         ' Releases the wait loops in the batch handlers.
         _isConverting = False
+        Return isSuccess
 
     End Function
 
