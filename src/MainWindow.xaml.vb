@@ -851,13 +851,13 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Return TryCast(ancestor, StackPanel)
     End Function
 
-    Public Sub BuildVideoCli(DataRows As Integer)
+    Public Sub BuildVideoCli(rowIndex As Integer)
 
-        Dim txtInput As String = "TextBoxInput" & DataRows.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & DataRows.ToString()
-        Dim txtWidth As String = "TextBoxWidth" & DataRows.ToString()
-        Dim txtHeight As String = "TextBoxHeight" & DataRows.ToString()
-        Dim chkCrop As String = "CheckBoxCrop" & DataRows.ToString()
+        Dim txtInput As String = "TextBoxInput" & rowIndex.ToString()
+        Dim txtOutput As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim txtWidth As String = "TextBoxWidth" & rowIndex.ToString()
+        Dim txtHeight As String = "TextBoxHeight" & rowIndex.ToString()
+        Dim chkCrop As String = "CheckBoxCrop" & rowIndex.ToString()
 
         Dim toWidth As String
         Dim toHeight As String
@@ -875,23 +875,23 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             ' height, taller ones keep full width. Example: 1920x1080 to 320x240 crops 1440x1080,
             ' then scales. Frames are flipped vertically and written as big-endian RGB565 raw
             ' video, with audio and subtitles dropped.
-            Cli = "-v error -i """ & FileDirectoryIn(DataRows) & """ -vf ""crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
-"ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',vflip,scale=" & toWidth & ":" & toHeight & """ -pix_fmt rgb565be -f rawvideo -an -sn """ & FileDirectoryOut(DataRows) & """ -progress pipe:1"
+            Cli = "-v error -i """ & FileDirectoryIn(rowIndex) & """ -vf ""crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
+"ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',vflip,scale=" & toWidth & ":" & toHeight & """ -pix_fmt rgb565be -f rawvideo -an -sn """ & FileDirectoryOut(rowIndex) & """ -progress pipe:1"
         Else
             ' Without crop the frame is stretched to the target size, so the aspect ratio can
             ' change. There is no -y, because EnsureOutputFile deletes the target beforehand.
-            Cli = "-v error -i """ & FileDirectoryIn(DataRows) & """ -vf ""vflip,scale=" & toWidth & ":" & toHeight & """ -pix_fmt rgb565be -f rawvideo -an -sn """ & FileDirectoryOut(DataRows) & """ -progress pipe:1"
+            Cli = "-v error -i """ & FileDirectoryIn(rowIndex) & """ -vf ""vflip,scale=" & toWidth & ":" & toHeight & """ -pix_fmt rgb565be -f rawvideo -an -sn """ & FileDirectoryOut(rowIndex) & """ -progress pipe:1"
         End If
 
     End Sub
 
-    Public Sub BuildPictureCli(DataRows As Integer)
+    Public Sub BuildPictureCli(rowIndex As Integer)
 
-        Dim txtInput As String = "TextBoxInput" & DataRows.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & DataRows.ToString()
-        Dim txtWidth As String = "TextBoxWidth" & DataRows.ToString()
-        Dim txtHeight As String = "TextBoxHeight" & DataRows.ToString()
-        Dim chkCrop As String = "CheckBoxCrop" & DataRows.ToString()
+        Dim txtInput As String = "TextBoxInput" & rowIndex.ToString()
+        Dim txtOutput As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim txtWidth As String = "TextBoxWidth" & rowIndex.ToString()
+        Dim txtHeight As String = "TextBoxHeight" & rowIndex.ToString()
+        Dim chkCrop As String = "CheckBoxCrop" & rowIndex.ToString()
 
         Dim toWidth As String
         Dim toHeight As String
@@ -911,15 +911,15 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         ' Hex export writes the BMP under TEMP beside the executable, keeping the file name of the
         ' normal output.
         If BtHexClicked = 1 Then
-            FileDirectoryOutHex(DataRows) = FileDirectoryOut(DataRows)
-            fileName = Path.GetFileName(FileDirectoryOutHex(DataRows))
+            FileDirectoryOutHex(rowIndex) = FileDirectoryOut(rowIndex)
+            fileName = Path.GetFileName(FileDirectoryOutHex(rowIndex))
             tempFolder = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "TEMP")
             ' Check if the "temp" folder exists, if not, create it
             If Not Directory.Exists(tempFolder) Then
                 Directory.CreateDirectory(tempFolder)
             End If
             ' Combine the temp folder path with the file name
-            FileDirectoryOutHex(DataRows) = Path.Combine(tempFolder, fileName)
+            FileDirectoryOutHex(rowIndex) = Path.Combine(tempFolder, fileName)
         End If
 
 
@@ -929,22 +929,22 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 ' cropped picture overlaid at 0,0. format=rgba keeps alpha, so transparent pixels
                 ' show the canvas color. The result is one little-endian RGB565 image at the .BMP
                 ' path.
-                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(DataRows) & """ -filter_complex ""[1:v]crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
-    "ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOutHex(DataRows) & """ -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(rowIndex) & """ -filter_complex ""[1:v]crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
+    "ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOutHex(rowIndex) & """ -progress pipe:1"
             Else
                 ' Without crop the picture is stretched to exactly width x height, so it covers
                 ' the canvas everywhere except where it is transparent.
-                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(DataRows) & """ -filter_complex ""[1:v]scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOutHex(DataRows) & """ -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(rowIndex) & """ -filter_complex ""[1:v]scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOutHex(rowIndex) & """ -progress pipe:1"
             End If
 
         Else
 
             ' Card output uses the same pipeline, written to FileDirectoryOut.
             If CheckBoxDictionary(chkCrop).IsChecked Then
-                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(DataRows) & """ -filter_complex ""[1:v]crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
-    "ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOut(DataRows) & """ -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(rowIndex) & """ -filter_complex ""[1:v]crop='if(gte(iw/ih," & toWidth & "/" & toHeight & ")," &
+    "ih*" & toWidth & "/" & toHeight & ",iw):if(gte(iw/ih," & toWidth & "/" & toHeight & "),ih,iw*" & toHeight & "/" & toWidth & ")',scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOut(rowIndex) & """ -progress pipe:1"
             Else
-                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(DataRows) & """ -filter_complex ""[1:v]scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOut(DataRows) & """ -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" & GlobalColor & ":s=" & toWidth & "x" & toHeight & " -i """ & FileDirectoryIn(rowIndex) & """ -filter_complex ""[1:v]scale=" & toWidth & ":" & toHeight & ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 """ & FileDirectoryOut(rowIndex) & """ -progress pipe:1"
             End If
 
         End If
@@ -952,16 +952,16 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     End Sub
 
-    Private Sub EnsureOutputFile(DataRows As Integer)
+    Private Sub EnsureOutputFile(rowIndex As Integer)
         ' Check if the output file already exists and delete it
-        If System.IO.File.Exists(FileDirectoryOut(DataRows)) Then
-            System.IO.File.Delete(FileDirectoryOut(DataRows))
+        If System.IO.File.Exists(FileDirectoryOut(rowIndex)) Then
+            System.IO.File.Delete(FileDirectoryOut(rowIndex))
         End If
     End Sub
-    Private Sub EnsureHexOutputFile(DataRows As Integer)
+    Private Sub EnsureHexOutputFile(rowIndex As Integer)
         ' Check if the output file already exists and delete it
-        If System.IO.File.Exists(FileDirectoryOutHex(DataRows)) Then
-            System.IO.File.Delete(FileDirectoryOutHex(DataRows))
+        If System.IO.File.Exists(FileDirectoryOutHex(rowIndex)) Then
+            System.IO.File.Delete(FileDirectoryOutHex(rowIndex))
         End If
     End Sub
 
@@ -2339,7 +2339,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     End Sub
 
-    Private Async Function ConvertFfmpeg(DataRows As Integer, Button As Byte) As Task(Of Boolean)
+    Private Async Function ConvertFfmpeg(rowIndex As Integer, Button As Byte) As Task(Of Boolean)
 
         ' Only one ffmpeg run at a time. A call made while one is busy returns False at once
         ' without converting, which is why the batch loops first wait on _isConverting.
@@ -2350,30 +2350,30 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         _isConverting = True
 
-        Dim txtInput As String = "TextBoxInput" & DataRows.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & DataRows.ToString()
-        Dim cmbType As String = "ComboBoxType" & DataRows.ToString()
-        Dim txtWidth As String = "TextBoxWidth" & DataRows.ToString()
-        Dim txtHeight As String = "TextBoxHeight" & DataRows.ToString()
-        Dim chkCrop As String = "CheckBoxCrop" & DataRows.ToString()
-        Dim txtAlias As String = "TextBoxAlias" & DataRows.ToString()
-        Dim chkOk As String = "CheckBoxOk" & DataRows.ToString()
+        Dim txtInput As String = "TextBoxInput" & rowIndex.ToString()
+        Dim txtOutput As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim cmbType As String = "ComboBoxType" & rowIndex.ToString()
+        Dim txtWidth As String = "TextBoxWidth" & rowIndex.ToString()
+        Dim txtHeight As String = "TextBoxHeight" & rowIndex.ToString()
+        Dim chkCrop As String = "CheckBoxCrop" & rowIndex.ToString()
+        Dim txtAlias As String = "TextBoxAlias" & rowIndex.ToString()
+        Dim chkOk As String = "CheckBoxOk" & rowIndex.ToString()
 
         ' Deleting the old output first means a non-empty file after the run came from this run,
         ' which the success test below relies on. It also keeps ffmpeg from refusing to overwrite
         ' when the command has no -y.
         If BtHexClicked = 0 Then
-            EnsureOutputFile(DataRows)
+            EnsureOutputFile(rowIndex)
         ElseIf BtHexClicked = 1 Then
-            EnsureHexOutputFile(DataRows)
+            EnsureHexOutputFile(rowIndex)
         End If
 
         ' Duration only scales the progress bars. For a picture it is whatever ffprobe reports, or
         ' 0 if that does not parse.
-        totalDuration = GetDuration(FileDirectoryIn(DataRows)) ' seconds
+        totalDuration = GetDuration(FileDirectoryIn(rowIndex)) ' seconds
         If ComboBoxDictionary(cmbType).SelectedIndex = 1 Then
             ' framerate is refreshed only for video rows; picture rows keep the previous value.
-            framerate = GetFrameRate(FileDirectoryIn(DataRows))
+            framerate = GetFrameRate(FileDirectoryIn(rowIndex))
         End If
 
         ' Set the correct path to ffmpeg.exe
@@ -2425,9 +2425,9 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             ' Define the output file path
             Dim outputFilePath As String
             If BtHexClicked = 1 Then
-                outputFilePath = FileDirectoryOutHex(DataRows)
+                outputFilePath = FileDirectoryOutHex(rowIndex)
             Else
-                outputFilePath = FileDirectoryOut(DataRows)
+                outputFilePath = FileDirectoryOut(rowIndex)
             End If
 
             ' Check the output file or exit code to determine success
