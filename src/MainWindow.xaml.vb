@@ -593,7 +593,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         rowPanel.Children.Add(txtInput)
 
-        ' TextBox for ouput file
+        ' TextBox for output file
         Dim txtOutput As New TextBox()
         txtOutput.Width = 134
         txtOutput.Height = 22
@@ -601,9 +601,9 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         txtOutput.Foreground = New SolidColorBrush(SystemColors.ControlBrush.Color)
         txtOutput.Background = Nothing
         txtOutput.IsReadOnly = True
-        Dim txtOuputNameInXaml As String = "TextBoxOutput" & DataRows.ToString()
-        txtOutput.Name = txtOuputNameInXaml
-        TextBoxDictionary.Add(txtOuputNameInXaml, txtOutput)
+        Dim txtOutputNameInXaml As String = "TextBoxOutput" & DataRows.ToString()
+        txtOutput.Name = txtOutputNameInXaml
+        TextBoxDictionary.Add(txtOutputNameInXaml, txtOutput)
         rowPanel.Children.Add(txtOutput)
 
         Dim cmbType As New ComboBox()
@@ -716,7 +716,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 ' The row number equals the name suffix because rows are only ever appended.
                 Dim rowIndex As Integer = RowsPanel.Children.IndexOf(parentStackPanel)
 
-                Dim txtOuputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
+                Dim txtOutputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
                 Dim cmbNameInXaml As String = "ComboBoxType" & rowIndex.ToString()
                 Dim chkOkNameInXaml As String = "CheckBoxOk" & rowIndex.ToString()
                 Dim txtWidthNameInXaml As String = "TextBoxWidth" & rowIndex.ToString()
@@ -763,7 +763,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 End If
 
                 txtBox.Text = FileNameIn(rowIndex)
-                TextBoxDictionary(txtOuputNameInXaml).Text = FileNameOut(rowIndex)
+                TextBoxDictionary(txtOutputNameInXaml).Text = FileNameOut(rowIndex)
                 ' A new file invalidates any earlier conversion of this row.
                 CheckBoxDictionary(chkOkNameInXaml).IsChecked = False
 
@@ -793,7 +793,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Dim typeComboBox As ComboBox = DirectCast(sender, ComboBox)
         Dim parentStackPanel As StackPanel = FindParentStackPanel(typeComboBox)
         Dim rowIndex As Integer = RowsPanel.Children.IndexOf(parentStackPanel)
-        Dim txtOuputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim txtOutputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
         Dim cmbTypeName As String = "ComboBoxType" & rowIndex.ToString()
 
         ' In VB a Nothing string equals "", so rows without a chosen file, set or never set, exit
@@ -807,19 +807,19 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             If IO.Path.GetExtension(Me.FileDirectoryIn(rowIndex)).ToLower() = ".bmp" Then
                 FileDirectoryOut(rowIndex) = System.IO.Path.ChangeExtension(Me.FileDirectoryIn(rowIndex), "") & "_NEW" & ".BMP"
                 FileNameOut(rowIndex) = FileNameNoExtension(rowIndex) & "_NEW" & ".BMP"
-                TextBoxDictionary(txtOuputNameInXaml).Text = FileNameOut(rowIndex)
+                TextBoxDictionary(txtOutputNameInXaml).Text = FileNameOut(rowIndex)
                 bFileBmp = 1
             Else
                 FileDirectoryOut(rowIndex) = System.IO.Path.ChangeExtension(Me.FileDirectoryIn(rowIndex), "BMP")
                 FileNameOut(rowIndex) = FileNameNoExtension(rowIndex) & ".BMP"
-                TextBoxDictionary(txtOuputNameInXaml).Text = FileNameOut(rowIndex)
+                TextBoxDictionary(txtOutputNameInXaml).Text = FileNameOut(rowIndex)
                 bFileBmp = 0
             End If
 
         ElseIf ComboBoxDictionary(cmbTypeName).SelectedIndex = 1 Then
             FileDirectoryOut(rowIndex) = System.IO.Path.ChangeExtension(Me.FileDirectoryIn(rowIndex), "RGB")
             FileNameOut(rowIndex) = FileNameNoExtension(rowIndex) & ".RGB"
-            TextBoxDictionary(txtOuputNameInXaml).Text = FileNameOut(rowIndex)
+            TextBoxDictionary(txtOutputNameInXaml).Text = FileNameOut(rowIndex)
         End If
 
 
@@ -833,9 +833,9 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         If String.IsNullOrEmpty(senderTextBox.Text) Then
             Dim parentStackPanel As StackPanel = FindParentStackPanel(senderTextBox)
             Dim rowIndex As Integer = RowsPanel.Children.IndexOf(parentStackPanel)
-            Dim txtOuputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
+            Dim txtOutputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
             FileAddress(rowIndex) = ""
-            TextBoxDictionary(txtOuputNameInXaml).Text = ""
+            TextBoxDictionary(txtOutputNameInXaml).Text = ""
         End If
     End Sub
 
