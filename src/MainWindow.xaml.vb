@@ -184,7 +184,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     ''' 1 while the hex export runs, which selects the TEMP output path.
     ''' </summary>
     Dim BtHexClicked As Integer
-    Dim globalcounter As Integer
+    Dim hexFilesWritten As Integer
     Private GlobalColor As String = "#FFFFFF"
     Dim objMutex As System.Threading.Mutex    ' only one process can get this at a time
     Dim writeposition As Long
@@ -1816,7 +1816,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         Next
 
-        globalcounter = 0
+        hexFilesWritten = 0
         ' Second pass: each converted BMP becomes a .txt beside it, holding "Dim <alias> As
         ' Flash16 = width,height,<pixels>" in ASCII. This pass requires an alias; the conversion
         ' pass does not.
@@ -1871,7 +1871,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                     InputHexString = "Dim " & TextBoxDictionary(txtAlias).Text & " As Flash16 = " & BmpWidth.ToString() & "," & BmpHeight.ToString() & "," & InputHexString
                     System.IO.File.WriteAllText(System.IO.Path.ChangeExtension(Me.FileDirectoryOutHex(i), ".txt"), InputHexString, System.Text.Encoding.ASCII)
 
-                    globalcounter += 1
+                    hexFilesWritten += 1
 
                     TextBoxDictionary(txtInput).IsEnabled = True
                     TextBoxDictionary(txtOutput).IsEnabled = True
@@ -1897,7 +1897,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         ' Opens TEMP beside the executable, where BuildPictureCli put the files, once at least one
         ' text file was written.
-        If globalcounter > 0 Then
+        If hexFilesWritten > 0 Then
             Dim currentDirectory As String = System.IO.Directory.GetCurrentDirectory()
             Dim folderPath As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "TEMP")
             Process.Start("explorer.exe", folderPath)
