@@ -1032,10 +1032,10 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
     ''' Card-write progress over the remaining 90% after the conversion's 10%. Example: 3 MiB of 6
     ''' MiB gives 10 + 45 = 55.
     ''' </summary>
-    Private Sub UpdateProgressBar2(sectorsDone As Long, totalSectors As Long)
+    Private Sub UpdateProgressBar2(bytesDone As Long, totalBytes As Long)
         ' Calculate the progress percentage
         Dim offset As Double = 10.0
-        Dim progressOnHdd As Double = CDbl(sectorsDone) / CDbl(totalSectors) * 90
+        Dim progressOnHdd As Double = bytesDone / totalBytes * 90
 
         Dim progress As Double = offset + progressOnHdd
 
