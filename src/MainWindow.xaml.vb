@@ -2379,9 +2379,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         ' Set the correct path to ffmpeg.exe
         ffmpegpath = Path.Combine(Directory.GetCurrentDirectory(), "ffmpeg.exe")
 
-        If filetype = 1 Then
-            sectorsTowrite = sectorsTowrite
-        ElseIf filetype = 2 Then
+        If filetype = 2 Then
             ' Example: 300 sectors per frame for 10 s at 25 fps gives 75,000 sectors.
             sectorsTowrite = CLng(sectorsTowrite * totalDuration * framerate)  'calculate sectors for whole video
         End If
