@@ -302,7 +302,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Dim bytesWritten As Integer
 
         ' Ensure the start byte and size are sector-aligned
-        If startByte Mod 512 <> 0 OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
+        If startByte Mod BytesPerSector <> 0 OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
             MsgBox("Raw writes must be 512-byte aligned.", vbCritical)
             Return False
         End If
@@ -364,7 +364,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Dim bytesWritten As Integer
 
         ' Ensure the start byte and size are sector-aligned
-        If startByte Mod 512 <> 0 OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
+        If startByte Mod BytesPerSector <> 0 OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
             MsgBox("Raw writes must be 512-byte aligned.", vbCritical)
             Return False
         End If
@@ -2222,7 +2222,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
         'Clear the sector buffer and write the file table
         If dataavailable = 1 Then
-            For i = 0 To 512 - 1 Step 1
+            For i = 0 To BytesPerSector - 1 Step 1
                 sectorData(i) = 0
             Next
 
