@@ -1192,11 +1192,11 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             probeProcess.WaitForExit()
 
             ' Parse the output to extract width and height
-            Dim [lines] As String() = output.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+            Dim lines As String() = output.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
 
-            If [lines].Length >= 2 Then
-                Integer.TryParse([lines](0), dimWidth)
-                Integer.TryParse([lines](1), dimHeight)
+            If lines.Length >= 2 Then
+                Integer.TryParse(lines(0), dimWidth)
+                Integer.TryParse(lines(1), dimHeight)
             End If
 
             Return (dimWidth, dimHeight)
