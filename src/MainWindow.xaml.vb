@@ -624,8 +624,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         ' Add event handler for selection changed
         AddHandler cmbType.SelectionChanged, AddressOf ComboBox_SelectionChanged
         ' Apply style from the resources
-        Dim roundedComboBoxStyle As Style = Me.Resources("RoundedComboBoxStyle1")
-        cmbType.Style = roundedComboBoxStyle
+        cmbType.Style = Me.Resources("RoundedComboBoxStyle1")
         rowPanel.Children.Add(cmbType)
 
         Dim txtWidth As New TextBox()
@@ -656,8 +655,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Dim chkCropNameInXaml As String = "CheckBoxCrop" & DataRows.ToString()
         ' The crop and OK boxes get no Name and are reached only through CheckBoxDictionary.
         CheckBoxDictionary.Add(chkCropNameInXaml, chkCrop)
-        Dim newCheckBox As Style = Me.Resources("CheckBox1")
-        chkCrop.Style = newCheckBox
+        chkCrop.Style = Me.Resources("CheckBox1")
         rowPanel.Children.Add(chkCrop)
 
         Dim txtAlias As New TextBox()
@@ -677,8 +675,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         chkOk.IsEnabled = False
         Dim chkOkNameInXaml As String = "CheckBoxOk" & DataRows.ToString()
         CheckBoxDictionary.Add(chkOkNameInXaml, chkOk)
-        Dim newCheckBoxInsert As Style = Me.Resources("CheckBox1")
-        chkOk.Style = newCheckBoxInsert
+        chkOk.Style = Me.Resources("CheckBox1")
         rowPanel.Children.Add(chkOk)
 
         RowsPanel.Children.Add(rowPanel)
