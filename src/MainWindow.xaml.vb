@@ -505,7 +505,6 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
             Dim txtHeight As String = "TextBoxHeight" & i.ToString()
             Dim chkCrop As String = "CheckBoxCrop" & i.ToString()
             Dim txtAlias As String = "TextBoxAlias" & i.ToString()
-            Dim chkOk As String = "CheckBoxOk" & i.ToString()
 
             TextBoxDictionary(txtInput).IsEnabled = True
             TextBoxDictionary(txtOutput).IsEnabled = True
@@ -714,7 +713,6 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
                 Dim rowIndex As Integer = RowsPanel.Children.IndexOf(parentStackPanel)
 
                 Dim txtOutputNameInXaml As String = "TextBoxOutput" & rowIndex.ToString()
-                Dim cmbNameInXaml As String = "ComboBoxType" & rowIndex.ToString()
                 Dim chkOkNameInXaml As String = "CheckBoxOk" & rowIndex.ToString()
                 Dim txtWidthNameInXaml As String = "TextBoxWidth" & rowIndex.ToString()
                 Dim txtHeightNameInXaml As String = "TextBoxHeight" & rowIndex.ToString()
@@ -850,8 +848,6 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     Public Sub BuildVideoCli(rowIndex As Integer)
 
-        Dim txtInput As String = "TextBoxInput" & rowIndex.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & rowIndex.ToString()
         Dim txtWidth As String = "TextBoxWidth" & rowIndex.ToString()
         Dim txtHeight As String = "TextBoxHeight" & rowIndex.ToString()
         Dim chkCrop As String = "CheckBoxCrop" & rowIndex.ToString()
@@ -884,8 +880,6 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
 
     Public Sub BuildPictureCli(rowIndex As Integer)
 
-        Dim txtInput As String = "TextBoxInput" & rowIndex.ToString()
-        Dim txtOutput As String = "TextBoxOutput" & rowIndex.ToString()
         Dim txtWidth As String = "TextBoxWidth" & rowIndex.ToString()
         Dim txtHeight As String = "TextBoxHeight" & rowIndex.ToString()
         Dim chkCrop As String = "CheckBoxCrop" & rowIndex.ToString()
@@ -1895,7 +1889,6 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         ' Opens TEMP beside the executable, where BuildPictureCli put the files, once at least one
         ' text file was written.
         If hexFilesWritten > 0 Then
-            Dim currentDirectory As String = System.IO.Directory.GetCurrentDirectory()
             Dim folderPath As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "TEMP")
             Process.Start("explorer.exe", folderPath)
         End If
