@@ -539,9 +539,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Else
             ' Calculate padding needed on the right
             Dim paddingNeeded As Integer = totalLength - input.Length
-            Dim paddingLeft As Integer = 0
-            Dim paddingRight As Integer = paddingNeeded - paddingLeft
-            Return New String(" "c, paddingLeft) & input & New String(" "c, paddingRight)
+            Return input & New String(" "c, paddingNeeded)
         End If
     End Function
 
@@ -558,9 +556,7 @@ ByVal dwFileOffsetHigh As Integer, ByVal nNumberOfBytesToUnlockLow As Integer, B
         Else
             ' Calculate padding needed on the right
             Dim paddingNeeded As Integer = totalLength - input.Length
-            Dim paddingLeft As Integer = 0
-            Dim paddingRight As Integer = paddingNeeded - paddingLeft
-            Return New String(" "c, paddingLeft) & input & New String(" "c, paddingRight)
+            Return input & New String(" "c, paddingNeeded)
         End If
     End Function
 
